@@ -167,8 +167,10 @@ Public Class MainWindow
             dlg.Filter = "XML files (*.xml)|*.xml"
             dlg.FilterIndex = 0
             dlg.Title = "Load output from CLTBoss"
+            dlg.InitialDirectory = clsSettings.LastPath
             If dlg.ShowDialog = True Then
                 m_FileName = dlg.FileName
+                clsSettings.LastPath = Path.GetDirectoryName(m_FileName)
 
                 LoadFile()
             End If
@@ -226,9 +228,8 @@ Public Class MainWindow
             clsCommon.DontExcludeCast = (dlg.GetSelectedRoles.Count = 0) OrElse dlg.GetSelectedRoles.Contains("Cast")
 
             'set the 'filter' attribute of each credit
-            Dim dvdnodes As XmlNodeList = m_Doc.DocumentElement.SelectNodes("/cltinfo/dvd")
-            ' Only a cltinfo root matches this path. Under a collection root no credit gets a
-            ' filter attribute.
+            Dim dvdnodes As XmlNodeList = m_Doc.DocumentElement.SelectNodes("/cltinfo/dvd | /collection/dvd")
+            ' Both roots that Analyze accepts are matched.
             For Each dvdnode As XmlNode In dvdnodes
                 Dim creditnodes As XmlNodeList = dvdnode.SelectNodes("credits/credit")
                 For Each creditnode As XmlNode In creditnodes
@@ -241,9 +242,9 @@ Public Class MainWindow
                     Else
                         For Each role As String In dlg.GetSelectedRoles
                             ' Chosen roles were title-cased for display, so they are lowercased
-                            ' again to match creditsubtype in the lowercased document. A credit
-                            ' without creditsubtype throws here.
-                            If role.ToLower = creditnode.Attributes("creditsubtype").Value Then
+                            ' again to match the credit's role in the lowercased document, taken
+                            ' as the analyzer takes it.
+                            If role.ToLower = clsAnalyzer.GetCrewRole(creditnode) Then
                                 filter = "true"
                             End If
                         Next

@@ -81,11 +81,11 @@ Public Class clsAnalyzer
     ''' Prefers "creditsubtype" over "role". If neither exists, reading Value throws, the error is
     ''' shown and an empty string is returned, which is then counted as a role of its own.
     ''' </summary>
-    Private Function GetCrewRole(CredNode As XmlNode) As String
+    Friend Shared Function GetCrewRole(CredNode As XmlNode) As String
         Try
             Dim Att As XmlAttribute
-            Att = CredNode.Attributes.Item("creditsubtype")
-            If Att Is Nothing Then Att = CredNode.Attributes.Item("role")
+            Att = CredNode.Attributes("creditsubtype")
+            If Att Is Nothing Then Att = CredNode.Attributes("role")
             Return Att.Value
         Catch ex As Exception
             clsError.ShowError(ex)
@@ -135,9 +135,9 @@ Public Class clsAnalyzer
             Dim VarNode As XmlNode
             VarNode = El.SelectNodes("//variant").Item(VariantIndex)
 
-            FirstName = VarNode.Attributes.Item("firstname").Value
-            MiddleName = VarNode.Attributes.Item("middlename").Value
-            LastName = VarNode.Attributes.Item("lastname").Value
+            FirstName = VarNode.Attributes("firstname").Value
+            MiddleName = VarNode.Attributes("middlename").Value
+            LastName = VarNode.Attributes("lastname").Value
             ' "John", empty middle name and "Smith" give "John  Smith", and the double space
             ' collapses to "John Smith".
             FullName = String.Format("{0} {1} {2}", FirstName, MiddleName, LastName).Replace("  ", " ").Replace("_", " ")
@@ -175,11 +175,11 @@ Public Class clsAnalyzer
                     Dim Att As XmlAttribute
                     ' A child matched by hash but credited under another name goes to the alias
                     ' branch and is not counted as a role.
-                    Dim ChildNameAs As String = ChildNode.Attributes.Item("creditedas").Value
+                    Dim ChildNameAs As String = ChildNode.Attributes("creditedas").Value
                     If ChildNameAs = String.Empty OrElse ChildNameAs = FullName Then
                         'Handle credit node
                         If ChildNode.Name = "credit" Then
-                            Att = ChildNode.Attributes.Item("filter")
+                            Att = ChildNode.Attributes("filter")
                             ' A credit without a filter attribute counts. One whose filter is
                             ' anything other than "true" is skipped entirely.
                             If Att Is Nothing OrElse Att.Value = "true" Then
@@ -212,9 +212,9 @@ Public Class clsAnalyzer
                         ' The name attributes of a child credited exactly as FullName are recorded
                         ' as an alias, with no underscore replacement.
                         If ChildNameAs = FullName Then
-                            Dim VarFirstName = ChildNode.Attributes.Item("firstname").Value
-                            Dim VarMiddleName = ChildNode.Attributes.Item("middlename").Value
-                            Dim VarLastName = ChildNode.Attributes.Item("lastname").Value
+                            Dim VarFirstName = ChildNode.Attributes("firstname").Value
+                            Dim VarMiddleName = ChildNode.Attributes("middlename").Value
+                            Dim VarLastName = ChildNode.Attributes("lastname").Value
                             Dim VarName = String.Format("{0} {1} {2}", VarFirstName, VarMiddleName, VarLastName).Replace("  ", " ")
                             If Not AliasList.Contains(VarName) Then AliasList.Add(VarName)
                         End If

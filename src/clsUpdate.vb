@@ -71,17 +71,19 @@ Public Class clsUpdate
                 Return False
             End Try
 
-            Dim sr As StreamReader = New StreamReader(stm)
-            While sr.Peek >= 0
-                ' Split with no arguments splits on whitespace, and lines without exactly two
-                ' tokens are skipped. A repeated name makes Add throw; the error is shown and the
-                ' lines read so far are kept.
-                Dim parts As String() = sr.ReadLine.Split
-                If parts.Count = 2 Then
-                    dict.Add(parts(0), parts(1))
-                    AllOK = True
-                End If
-            End While
+            ' The reader closes the response stream, which frees the connection for the next check.
+            Using sr As StreamReader = New StreamReader(stm)
+                While sr.Peek >= 0
+                    ' Split with no arguments splits on whitespace, and lines without exactly two
+                    ' tokens are skipped. A repeated name makes Add throw; the error is shown and the
+                    ' lines read so far are kept.
+                    Dim parts As String() = sr.ReadLine.Split
+                    If parts.Count = 2 Then
+                        dict.Add(parts(0), parts(1))
+                        AllOK = True
+                    End If
+                End While
+            End Using
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
