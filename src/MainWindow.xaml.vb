@@ -240,11 +240,12 @@ Public Class MainWindow
                     If dlg.GetSelectedRoles.Count = 0 Then
                         filter = "true"
                     Else
+                        ' The credit's role is taken as the analyzer takes it.
+                        Dim creditrole As String = clsAnalyzer.GetCrewRole(creditnode)
                         For Each role As String In dlg.GetSelectedRoles
                             ' Chosen roles were title-cased for display, so they are lowercased
-                            ' again to match the credit's role in the lowercased document, taken
-                            ' as the analyzer takes it.
-                            If role.ToLower = clsAnalyzer.GetCrewRole(creditnode) Then
+                            ' again to match the credit's role in the lowercased document.
+                            If role.ToLower = creditrole Then
                                 filter = "true"
                             End If
                         Next
