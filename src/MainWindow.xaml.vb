@@ -19,6 +19,8 @@ Public Class MainWindow
 
     End Sub
     Dim m_AnalyzedTime As Date
+    ' Held by the analysis worker, so a new analysis waits for an earlier one to end.
+    Dim m_AnalyzeLock As New Object
     Dim m_AnalyzerList As List(Of clsAnalyzer)
     WithEvents m_AnalyzeWorker As BackgroundWorker
     Dim m_Doc As XmlDocument
@@ -54,8 +56,9 @@ Public Class MainWindow
                         ' Builds the hash from first, middle and last name. Spaces become
                         ' underscores, then one pass turns each "__" into "_". With an empty
                         ' middle name, "john", "", "smith" gives "john  smith", then
-                        ' "john__smith", then "john_smith".
-                        Dim hash As String = "hash = " & String.Format("""{0} {1} {2}""", firstname, middlename, lastname).Replace(" ", "_").Replace("__", "_") & "/>"
+                        ' "john__smith", then "john_smith". Quotes and other markup characters in
+                        ' a name are escaped, so the spliced attribute stays well-formed.
+                        Dim hash As String = "hash = """ & System.Security.SecurityElement.Escape(String.Format("{0} {1} {2}", firstname, middlename, lastname).Replace(" ", "_").Replace("__", "_")) & """/>"
 
                         Dim strOriginal As String = xChild.OuterXml
                         ' The attribute is spliced in by replacing "/>" in the serialized element,
@@ -78,7 +81,7 @@ Public Class MainWindow
                         Dim firstname As String = xChild.Attributes("firstname").Value
                         Dim middlename As String = xChild.Attributes("middlename").Value
                         Dim lastname As String = xChild.Attributes("lastname").Value
-                        Dim hash As String = "hash = " & String.Format("""{0} {1} {2}""", firstname, middlename, lastname).Replace(" ", "_").Replace("__", "_") & "/>"
+                        Dim hash As String = "hash = """ & System.Security.SecurityElement.Escape(String.Format("{0} {1} {2}", firstname, middlename, lastname).Replace(" ", "_").Replace("__", "_")) & """/>"
 
                         Dim strOriginal As String = xChild.OuterXml
                         Dim strModified As String = strOriginal.Replace("/>", hash)
@@ -105,7 +108,9 @@ Public Class MainWindow
             tvResult.Items.Clear()
             txtStatus.Text = "Loading ..."
             ' Each run gets a new worker. Assigning it to the WithEvents field moves the Handles
-            ' bindings to it and detaches them from any earlier worker.
+            ' bindings to it and detaches them from any earlier worker. An analysis still running
+            ' is detached too, so its result is not shown for the file being loaded.
+            m_AnalyzeWorker = Nothing
             m_FileLoadWorker = New BackgroundWorker
             m_FileLoadWorker.RunWorkerAsync()
         Catch ex As Exception
@@ -116,8 +121,7 @@ Public Class MainWindow
     Private Sub m_FileLoadWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles m_FileLoadWorker.DoWork
         Try
             ' Runs on a worker thread. m_errFlag carries the outcome to RunWorkerCompleted on the
-            ' UI thread. If LoadXml throws, the flag stays False and m_Doc is left as an empty
-            ' document.
+            ' UI thread. A file that can't be read or loaded sets it, as a wrong format does.
             m_errFlag = False
 
             Dim temp As String = File.ReadAllText(m_FileName, System.Text.Encoding.Default)
@@ -135,6 +139,7 @@ Public Class MainWindow
             m_Doc = New XmlDocument
             m_Doc.LoadXml(buf)
         Catch ex As Exception
+            m_errFlag = True
             clsError.ShowError(ex)
         End Try
     End Sub
@@ -420,13 +425,15 @@ Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' Runs on the analysis worker thread. m_AnalyzerList is replaced, not cleared, at the start.
+    ''' Runs on the analysis worker thread, one analysis at a time, on the document current when it
+    ''' starts. m_AnalyzerList is replaced, not cleared, at the start.
     ''' </summary>
     Private Sub Analyze()
         Try
             m_AnalyzerList = New List(Of clsAnalyzer)
+            Dim doc As XmlDocument = m_Doc
 
-            Dim node As XmlNode = m_Doc.DocumentElement
+            Dim node As XmlNode = doc.DocumentElement
             ' Compared in lowercase because the document was lowercased on load.
             If node.Name <> "collection" AndAlso node.Name <> "cltinfo" Then
                 clsError.ShowError("This file does not appear to be an output from CLTBoss!")
@@ -445,7 +452,7 @@ Public Class MainWindow
             For i As Integer = 0 To variant_nodes.Count - 1
 
                 Dim analyzer As New clsAnalyzer
-                analyzer.Analyze(m_Doc, i)
+                analyzer.Analyze(doc, i)
                 m_AnalyzerList.Add(analyzer)
 
             Next
@@ -823,7 +830,9 @@ Public Class MainWindow
     End Sub
 
     Private Sub m_AnalyzeWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles m_AnalyzeWorker.DoWork
-        Analyze()
+        SyncLock m_AnalyzeLock
+            Analyze()
+        End SyncLock
     End Sub
 
     Private Sub m_AnalyzeWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles m_AnalyzeWorker.RunWorkerCompleted

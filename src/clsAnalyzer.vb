@@ -145,8 +145,8 @@ Public Class clsAnalyzer
             ' The same parts give "John__Smith", which collapses to "John_Smith".
             Hash = String.Format("{0} {1} {2}", FirstName, MiddleName, LastName).Replace(" ", "_").Replace("__", "_")
 
-            Dim SearchHash = String.Format("@hash=""{0}""", Hash)
-            Dim SearchName = String.Format("@creditedas=""{0}""", FullName)
+            Dim SearchHash = String.Format("@hash={0}", XPathLiteral(Hash))
+            Dim SearchName = String.Format("@creditedas={0}", XPathLiteral(FullName))
             ' A dvd matches when any actor or credit under it carries the person's hash or
             ' credited-as name. The union returns each dvd once, in document order.
             Dim DVDXpath As String = String.Format("//actor[{0}]/ancestor::dvd | //actor[{1}]/ancestor::dvd | ",
@@ -281,6 +281,16 @@ Public Class clsAnalyzer
             clsError.ShowError(ex)
         End Try
         Return NewTitle
+    End Function
+
+    ''' <summary>
+    ''' Quotes a value as an XPath string literal, which has no escapes: in double quotes, in single
+    ''' quotes when it holds a double quote, and as concat() of such pieces when it holds both.
+    ''' </summary>
+    Private Shared Function XPathLiteral(Value As String) As String
+        If Not Value.Contains("""") Then Return String.Format("""{0}""", Value)
+        If Not Value.Contains("'") Then Return String.Format("'{0}'", Value)
+        Return String.Format("concat(""{0}"")", Value.Replace("""", """, '""', """))
     End Function
 
     ''' <summary>

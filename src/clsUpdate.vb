@@ -69,11 +69,16 @@ Public Class clsUpdate
             Catch ex As Exception
                 ' A failed download returns False without showing an error.
                 Return False
+            Finally
+                ' The response stream stays readable after the client is disposed.
+                webreq.Dispose()
             End Try
 
             ' The reader closes the response stream, which frees the connection for the next check.
             Using sr As StreamReader = New StreamReader(stm)
-                While sr.Peek >= 0
+                ' EndOfStream waits for the next part of the list, where Peek gives up when the
+                ' part read so far is used up.
+                While Not sr.EndOfStream
                     ' Split with no arguments splits on whitespace, and lines without exactly two
                     ' tokens are skipped. A repeated name makes Add throw; the error is shown and the
                     ' lines read so far are kept.

@@ -49,7 +49,7 @@ Public Class winError
             Dim adress As String = "support@errorreports.example"
             Dim subject As String = $"Error in {txtProgram.Text}"
             ' Line breaks are written as %0D%0A because a mailto body cannot hold newlines.
-            Dim body As String = $"{txtProgram.Text} ver. {txtVersion.Text}%0D%0ATime: {txtTime.Text}%0D%0AOS: {txtOS.Text}%0D%0A%0D%0A{txtError.Text.Replace(vbCrLf, "%0D%0A")}"
+            Dim body As String = $"{txtProgram.Text} ver. {txtVersion.Text}%0D%0ATime: {txtTime.Text}%0D%0AOS: {txtOS.Text}%0D%0A%0D%0A{txtError.Text.Replace(vbLf, "%0D%0A")}"
             Process.Start($"mailto:{adress}?subject={subject}&body={body}")
         Catch ex As Exception
             MessageBox.Show("Unable to create email")

@@ -61,6 +61,24 @@ Public Class AnalyzerTests
     End Sub
 
     <Fact>
+    Public Sub ANameWithBothQuoteCharactersFindsItsCredits()
+        ' Robert "Bob" O'Neil: his actor entry matches by hash, escaped as InsertHashName writes it,
+        ' and his credit by its credited-as name.
+        Dim doc As New XmlDocument
+        doc.LoadXml("<cltinfo><variant firstname='robert &quot;bob&quot;' middlename='' lastname=""o'neil""/><dvd>" &
+                    "<id>0009</id><title>alien</title><originaltitle></originaltitle><productionyear>1979</productionyear>" &
+                    "<actors><actor creditedas='' role='ash' hash=""robert_&quot;bob&quot;_o'neil""/></actors>" &
+                    "<credits><credit firstname='bob' middlename='' lastname=""o'neil"" creditedas=""robert &quot;bob&quot; o'neil"" creditsubtype='writer' hash='x'/></credits>" &
+                    "</dvd></cltinfo>")
+
+        Dim bob As clsAnalyzer = Analyze(doc, 0)
+
+        Assert.Equal({"Alien | 1979 "}, bob.TitleList.Keys)
+        Assert.Equal({"Alien"}, bob.CastTitles)
+        Assert.Equal({"writer"}, bob.CrewRoles.Keys)
+    End Sub
+
+    <Fact>
     Public Sub FixTitleMovesALeadingArticleAndDieOnlyWhenSet()
         Assert.Equal("Matrix, The", clsAnalyzer.FixTitle("The Matrix"))
         Assert.Equal("the Matrix", clsAnalyzer.FixTitle("the Matrix"))

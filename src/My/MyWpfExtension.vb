@@ -83,7 +83,8 @@ Namespace My
             ''' <summary>
             ''' Returns the existing window, or creates one with its parameterless constructor. The
             ''' type is marked while being created, so if that constructor reads the same My.Windows
-            ''' property, an InvalidOperationException is thrown instead of recursing.
+            ''' property, an InvalidOperationException is thrown instead of recursing. The mark is
+            ''' removed when the constructor returns or throws.
             ''' </summary>
             <Global.System.Diagnostics.DebuggerHidden()> _
             Private Shared Function Create__Instance__(Of T As {New, Global.System.Windows.Window})(ByVal Instance As T) As T
@@ -96,7 +97,11 @@ Namespace My
                         s_WindowBeingCreated = New Global.System.Collections.Hashtable
                     End If
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return Instance
                 End If
