@@ -384,7 +384,7 @@ Public Class MainWindow
             Dim castNodes As XmlNodeList = DvdNode.SelectNodes("./actors/actor")
             Dim crewNodes As XmlNodeList = DvdNode.SelectNodes("./credits/credit")
 
-            Dim dict As New List(Of String)
+            Dim castRoles As New List(Of String)
 
             For Each cn As XmlNode In castNodes
                 If NameCheck(cn, Analyzer) Then
@@ -392,10 +392,10 @@ Public Class MainWindow
                     Dim crole As String = m_ti.ToTitleCase(cn.Attributes("role").Value)
                     ' Cast roles are de-duplicated per title by their title-cased text. Crew rows
                     ' are not.
-                    If Not dict.Contains(crole) Then
+                    If Not castRoles.Contains(crole) Then
                         tvi.Header = String.Format("{0}Cast: {1}", vbTab, crole)
                         PersonItem.Items.Add(tvi)
-                        dict.Add(crole)
+                        castRoles.Add(crole)
                         yesflag = True
                     End If
                 End If
@@ -471,7 +471,7 @@ Public Class MainWindow
             Dim Title As String = m_ti.ToTitleCase(DvdNode.SelectSingleNode("title").InnerText)
             Dim OriginalTitle As String = m_ti.ToTitleCase(DvdNode.SelectSingleNode("originaltitle").InnerText)
             Dim ProductionYear As String = DvdNode.SelectSingleNode("productionyear").InnerText
-            Dim Reason As String = m_ti.ToTitleCase(DvdNode.SelectSingleNode("id_localitydesc").InnerText())
+            Dim Locality As String = m_ti.ToTitleCase(DvdNode.SelectSingleNode("id_localitydesc").InnerText())
             Dim UPC As String = DvdNode.SelectSingleNode("id").InnerText().ToUpper()
 
             Dim originalTitleSuffix As String = String.Empty
@@ -500,7 +500,7 @@ Public Class MainWindow
             If Mediatypes.SelectSingleNode("ultrahd").InnerText = "true" Then mt.Add("UltraHD")
             ' Media types with no "true" flag give an empty field.
             Dim strMediatypes As String = String.Join(", ", mt.ToArray)
-            linebuf = String.Format("{0} {1}| {2} | {3} | {4} | {5} | {6}", Title, originalTitleSuffix, ProductionYear, Reason, UPC, strMediatypes, strReleaseDate)
+            linebuf = String.Format("{0} {1}| {2} | {3} | {4} | {5} | {6}", Title, originalTitleSuffix, ProductionYear, Locality, UPC, strMediatypes, strReleaseDate)
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -543,8 +543,8 @@ Public Class MainWindow
         Try
             ' The Tag holds the title key, and the text before its first "|" is searched as a
             ' title.
-            Dim upc As String = CStr(CType(sender, MenuItem).Tag).Split("|"c)(0)
-            System.Diagnostics.Process.Start(String.Format("https://www.imdb.com/find?s=tt&q={0}&ref_=nv_sr_sm", upc))
+            Dim title As String = CStr(CType(sender, MenuItem).Tag).Split("|"c)(0)
+            System.Diagnostics.Process.Start(String.Format("https://www.imdb.com/find?s=tt&q={0}&ref_=nv_sr_sm", title))
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -560,20 +560,20 @@ Public Class MainWindow
             DisplayStats()
 
             For Each analyzer As clsAnalyzer In m_AnalyzerList
-                Dim tviCast As New TreeViewItem
+                Dim tviPerson As New TreeViewItem
                 ' This string header is what ExpandSelected compares against the clicked name.
-                tviCast.Header = m_ti.ToTitleCase(analyzer.FullName)
+                tviPerson.Header = m_ti.ToTitleCase(analyzer.FullName)
 
                 'add imdb lookup
                 Dim newContextMenu As New ContextMenu
                 Dim newLookup As New MenuItem
                 newLookup.Header = "Lookup in IMDb"
-                newLookup.Tag = tviCast.Header.Replace(" ", "+")
+                newLookup.Tag = tviPerson.Header.Replace(" ", "+")
                 AddHandler newLookup.Click, AddressOf cmnuIMDb_click
                 newContextMenu.Items.Add(newLookup)
-                tviCast.ContextMenu = newContextMenu
+                tviPerson.ContextMenu = newContextMenu
 
-                m_ViewRoot.Items.Add(tviCast)
+                m_ViewRoot.Items.Add(tviPerson)
 
                 For Each key As String In analyzer.TitleList.Keys
                     Dim nodelist As List(Of XmlNode) = analyzer.TitleList(key)
@@ -586,7 +586,7 @@ Public Class MainWindow
                         tvi.Header = BuildLine(dvd_node)
                         tvi.ContextMenu = AddContextMenu(key, dvd_node.SelectSingleNode("id").InnerText)
                         If AddRoles(tvi, dvd_node, analyzer) Then
-                            tviCast.Items.Add(tvi)
+                            tviPerson.Items.Add(tvi)
                         End If
                     Else
 
@@ -597,16 +597,16 @@ Public Class MainWindow
                         Dim txt As New TextBlock
                         txt.Text = key
                         txt.Foreground = Brushes.DarkBlue
-                        Dim jmm As New TextBlock
-                        jmm.Text = String.Format(" ({0} profiles)", nodelist.Count)
-                        jmm.Foreground = Brushes.DarkBlue
-                        jmm.FontWeight = FontWeights.Bold
+                        Dim txtProfiles As New TextBlock
+                        txtProfiles.Text = String.Format(" ({0} profiles)", nodelist.Count)
+                        txtProfiles.Foreground = Brushes.DarkBlue
+                        txtProfiles.FontWeight = FontWeights.Bold
                         stk.Children.Add(txt)
-                        stk.Children.Add(jmm)
+                        stk.Children.Add(txtProfiles)
                         tvi.Header = stk
                         tvi.ContextMenu = AddContextMenu(key, Nothing)
                         ' The group row is added even when no profile below it yields a role row.
-                        tviCast.Items.Add(tvi)
+                        tviPerson.Items.Add(tvi)
 
                         For Each dvd_node As XmlNode In analyzer.TitleList(key)
                             Dim tviTitle As New TreeViewItem
@@ -657,36 +657,36 @@ Public Class MainWindow
                 ' ExpandSelected strips it before matching.
                 If analyzer.AliasList.Count > 0 Then name &= "*"
 
-                Dim ss() As String = New String(5) {}
-                ss(0) = m_ti.ToTitleCase(name)
-                ss(1) = analyzer.TitleList.Count.ToString
-                ss(2) = analyzer.ProfileCount.ToString
-                ss(3) = String.Format("{0} ({1})", analyzer.CastTitles.Count, analyzer.CastProfiles.Count)
-                ss(4) = String.Format("{0} ({1})", analyzer.CrewTitles.Count, analyzer.CrewProfiles.Count)
-                ss(5) = String.Join(", ", roles.ToArray)
+                Dim cells() As String = New String(5) {}
+                cells(0) = m_ti.ToTitleCase(name)
+                cells(1) = analyzer.TitleList.Count.ToString
+                cells(2) = analyzer.ProfileCount.ToString
+                cells(3) = String.Format("{0} ({1})", analyzer.CastTitles.Count, analyzer.CastProfiles.Count)
+                cells(4) = String.Format("{0} ({1})", analyzer.CrewTitles.Count, analyzer.CrewProfiles.Count)
+                cells(5) = String.Join(", ", roles.ToArray)
 
                 For J As Integer = 0 To 5
-                    Dim marginright As Integer = 0
-                    Dim marginbottom As Integer = 0
+                    Dim borderRight As Integer = 0
+                    Dim borderBottom As Integer = 0
 
                     ' Every cell draws its left and top edge. Only the last column adds a right
                     ' edge and only the last row a bottom edge, so neighbours share single lines.
                     If J = 5 Then
-                        marginright = 1
+                        borderRight = 1
                     End If
 
                     If I = m_AnalyzerList.Count - 1 Then
-                        marginbottom = 1
+                        borderBottom = 1
                     End If
 
                     Dim txt As New TextBox
                     Grid.SetColumn(txt, J)
                     ' Data rows start at 1, below the header row.
                     Grid.SetRow(txt, I + 1)
-                    txt.Text = ss(J)
+                    txt.Text = cells(J)
                     txt.Padding = New Thickness(10, 0, 10, 0)
                     txt.BorderBrush = Brushes.Black
-                    txt.BorderThickness = New Thickness(1, 1, marginright, marginbottom)
+                    txt.BorderThickness = New Thickness(1, 1, borderRight, borderBottom)
                     txt.IsReadOnly = True
                     If J = 0 Then
                         txt.Tag = I
@@ -924,9 +924,9 @@ Public Class MainWindow
     Private Sub ShowTitlesOnly()
         Try
             Dim Vroot As TreeViewItem = tvResult.Items(0)
-            For Each tviCast As TreeViewItem In Vroot.Items
-                tviCast.IsExpanded = True
-                For Each tviTitles As TreeViewItem In tviCast.Items
+            For Each tviPerson As TreeViewItem In Vroot.Items
+                tviPerson.IsExpanded = True
+                For Each tviTitles As TreeViewItem In tviPerson.Items
                     tviTitles.IsExpanded = False
                 Next
             Next
