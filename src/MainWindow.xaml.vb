@@ -786,7 +786,7 @@ Public Class MainWindow
             Dim vis As Visibility = Visibility.Collapsed
             For Each t As TreeViewItem In Tvi.Items
                 Dim v As Visibility = HideCastOrCrew(t, HideCast)
-                If v = 0 Then vis = Visibility.Visible
+                If v = Visibility.Visible Then vis = Visibility.Visible
             Next
 
             If Tvi.Items.Count > 0 AndAlso vis = Visibility.Collapsed Then
@@ -908,7 +908,7 @@ Public Class MainWindow
             Dim vis As Visibility = Visibility.Collapsed
             For Each t As TreeViewItem In Tvi.Items
                 Dim v As Visibility = ShowSelectionOnly(t, SelectedRoles)
-                If v = 0 Then vis = Visibility.Visible
+                If v = Visibility.Visible Then vis = Visibility.Visible
             Next
 
             If Tvi.Items.Count > 0 AndAlso vis = Visibility.Collapsed Then

@@ -100,8 +100,8 @@ Public Class clsUpdate
 
     Private Shared Function NewExists(ProgName As String, CurrentVersion As String) As Boolean
         Try
-            Dim cur As String() = CurrentVersion.Split(CType(".", Char()))
-            Dim newest As String() = dict(ProgName).Split(CType(".", Char()))
+            Dim cur As String() = CurrentVersion.Split("."c)
+            Dim newest As String() = dict(ProgName).Split("."c)
 
             ' Fewer than three parts, or a non-numeric part, throws and counts as no update. Equal
             ' parts fall through to False.
