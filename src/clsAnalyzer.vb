@@ -141,7 +141,6 @@ Public Class clsAnalyzer
             ' "John", empty middle name and "Smith" give "John  Smith", and the double space
             ' collapses to "John Smith".
             FullName = String.Format("{0} {1} {2}", FirstName, MiddleName, LastName).Replace("  ", " ").Replace("_", " ")
-            FullName = FullName
             ' The same parts give "John__Smith", which collapses to "John_Smith".
             Hash = String.Format("{0} {1} {2}", FirstName, MiddleName, LastName).Replace(" ", "_").Replace("__", "_")
 
@@ -157,7 +156,7 @@ Public Class clsAnalyzer
 
             Dim DVDNodes As XmlNodeList = El.SelectNodes(DVDXpath)
             For Each DVDNode As XmlNode In DVDNodes
-                Dim CrewTitle As New Generic.List(Of String)
+                Dim DvdRoles As New Generic.List(Of String)
                 Dim FoundRoles = 0
                 ' en-US with user overrides off, so the casing does not depend on the machine's
                 ' culture. ToTitleCase leaves all-uppercase words as they are.
@@ -171,7 +170,7 @@ Public Class clsAnalyzer
                 Dim DvdId As String = DVDNode.SelectSingleNode("id").InnerText
                 Dim ChildNodes As XmlNodeList = DVDNode.SelectNodes(ChildXpath)
                 For Each ChildNode As XmlNode In ChildNodes
-                    Dim IsCharacter As Boolean = False
+                    Dim CountsAsRole As Boolean = False
                     Dim Att As XmlAttribute
                     ' A child matched by hash but credited under another name goes to the alias
                     ' branch and is not counted as a role.
@@ -183,26 +182,26 @@ Public Class clsAnalyzer
                             ' A credit without a filter attribute counts. One whose filter is
                             ' anything other than "true" is skipped entirely.
                             If Att Is Nothing OrElse Att.Value = "true" Then
-                                IsCharacter = True
+                                CountsAsRole = True
                                 If Not CrewTitles.Contains(OrigTitle) Then CrewTitles.Add(OrigTitle)
                                 If Not CrewProfiles.Contains(DvdId) Then CrewProfiles.Add(DvdId)
                                 Dim CrewRole As String = GetCrewRole(ChildNode)
-                                ' CrewTitle holds the roles already counted for this dvd, so
+                                ' DvdRoles holds the roles already counted for this dvd, so
                                 ' CrewRoles counts titles per role rather than credits. Two
                                 ' Director credits on one dvd add 1.
-                                If Not CrewTitle.Contains(CrewRole) Then
+                                If Not DvdRoles.Contains(CrewRole) Then
                                     If CrewRoles.ContainsKey(CrewRole) Then
                                         CrewRoles.Item(CrewRole) = CrewRoles.Item(CrewRole) + 1
                                     Else
                                         CrewRoles.Add(CrewRole, 1)
                                     End If
-                                    CrewTitle.Add(CrewRole)
+                                    DvdRoles.Add(CrewRole)
                                 End If
                             End If
                         Else
                             'Handle actor node
                             If clsCommon.DontExcludeCast Then
-                                IsCharacter = True
+                                CountsAsRole = True
                                 If Not CastTitles.Contains(OrigTitle) Then CastTitles.Add(OrigTitle)
                                 If Not CastProfiles.Contains(DvdId) Then CastProfiles.Add(DvdId)
                             End If
@@ -219,7 +218,7 @@ Public Class clsAnalyzer
                             If Not AliasList.Contains(VarName) Then AliasList.Add(VarName)
                         End If
 
-                        If IsCharacter Then FoundRoles += 1
+                        If CountsAsRole Then FoundRoles += 1
                     Else
                         If Not AliasList.Contains(ChildNameAs) Then AliasList.Add(ChildNameAs)
                     End If
