@@ -21,10 +21,10 @@ Public Class winAbout
         Try
 
             ' The date is the assembly file's last write time on disk.
-            Dim lastInfo As DateTime = New FileInfo(Assembly.GetExecutingAssembly.Location).LastWriteTime
+            Dim lastWrite As DateTime = New FileInfo(Assembly.GetExecutingAssembly.Location).LastWriteTime
             txtProgram.Text = My.Application.Info.ProductName
             Dim oVersion As Version = My.Application.Info.Version
-            txtVersion.Text = $"Version {oVersion.Major}.{oVersion.Minor}.{oVersion.Build} {lastInfo.ToShortDateString}"
+            txtVersion.Text = $"Version {oVersion.Major}.{oVersion.Minor}.{oVersion.Build} {lastWrite.ToShortDateString}"
             oVersion = Nothing
             txtCopyright.Text = My.Application.Info.Copyright
 

@@ -24,10 +24,10 @@ Public Class winAliases
     Private Sub winAliases_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Try
             txtHeader.Text = $"Alternative names for {m_Name}"
-            For Each alias_wz As String In m_lstAliases
+            For Each aliasName As String In m_lstAliases
                 ' ToTitleCase keeps all-capital words: "red oak" becomes "Red Oak", but "USA"
                 ' stays "USA".
-                lstAliases.Items.Add(m_ti.ToTitleCase(alias_wz))
+                lstAliases.Items.Add(m_ti.ToTitleCase(aliasName))
             Next
         Catch ex As Exception
             clsError.ShowError(ex)

@@ -46,11 +46,11 @@ Public Class winError
     Private Sub btnEmail_Click(sender As Object, e As RoutedEventArgs) Handles btnEmail.Click
         Try
 
-            Dim adress As String = "support@errorreports.example"
+            Dim address As String = "support@errorreports.example"
             Dim subject As String = $"Error in {txtProgram.Text}"
             ' Line breaks are written as %0D%0A because a mailto body cannot hold newlines.
             Dim body As String = $"{txtProgram.Text} ver. {txtVersion.Text}%0D%0ATime: {txtTime.Text}%0D%0AOS: {txtOS.Text}%0D%0A%0D%0A{txtError.Text.Replace(vbLf, "%0D%0A")}"
-            Process.Start($"mailto:{adress}?subject={subject}&body={body}")
+            Process.Start($"mailto:{address}?subject={subject}&body={body}")
         Catch ex As Exception
             MessageBox.Show("Unable to create email")
         Finally
